@@ -47,6 +47,9 @@ Module UIStrings
         msg_Export
         msg_sav
         str_Last
+        msg_RegNoUse = msg_DebtorsNoEmpty2013
+        msg_NordeaFactCodeUse = msg_DeptorsNoEmpty
+        msg_FileMaskSEPA = strFileMask2013
     End Enum
 
     Private strArray(,) As String
