@@ -1,4 +1,5 @@
 Imports Mono.Data.Sqlite
+Imports Mellaria.SAF.SAFNordeaFactExpNET
 Imports Mellaria.SAF.SAFHost
 Imports Mellaria.SAF.SAFPluginNET
 Imports Mellaria.SAF.SAFTypeLibNET
@@ -37,7 +38,7 @@ Public Class ExportTests
 
     <Fact>
     Public Sub SetOptionsSetsTheFileMaskAndKeepsTheDefaults()
-        Dim Exporter = CType(New Mellaria.SAF.SAFNordeaFactExpNET.DefaultPlugin, ISAFPluginNET).CreatePlugin("NordeaFactExp2013")
+        Dim Exporter = CType(New DefaultPlugin, ISAFPluginNET).CreatePlugin("NordeaFactExp2013")
         ParamsValue(Exporter.Properties, "FileMask") = "*.txt"
         Assert.False(Exporter.SetOptions(Nothing, Nothing))
         Assert.True(Exporter.SetOptions(New HostConnect(Database).InitObject("SDInvoice", "", "", "", SAFRecordSetType.rtForwardOnly), Nothing))
