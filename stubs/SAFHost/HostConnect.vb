@@ -64,16 +64,13 @@ End Class
 Public Class HostObject
     Implements ISAFObject
 
-    Private ReadOnly Connect As ISAFConnect
-    Private ReadOnly Type As String
-    Private ReadOnly RegisterFilter As String
     Private ReadOnly Rows As New List(Of Dictionary(Of String, Object))
     Private Position As Integer
 
     Public Sub New(ByVal Connect As ISAFConnect, ByVal SAFType As String, ByVal Filter As String, ByVal Reader As IDataReader)
-        Me.Connect = Connect
-        Type = SAFType
-        RegisterFilter = Filter
+        SAFConnect = Connect
+        Me.SAFType = SAFType
+        Me.Filter = Filter
         Using Reader
             While Reader.Read()
                 Dim Row As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
@@ -86,22 +83,8 @@ Public Class HostObject
     End Sub
 
     Public ReadOnly Property SAFConnect As ISAFConnect Implements ISAFObject.SAFConnect
-        Get
-            Return Connect
-        End Get
-    End Property
-
     Public ReadOnly Property SAFType As String Implements ISAFObject.SAFType
-        Get
-            Return Type
-        End Get
-    End Property
-
     Public ReadOnly Property Filter As String Implements ISAFObject.Filter
-        Get
-            Return RegisterFilter
-        End Get
-    End Property
 
     Public ReadOnly Property Count As Integer Implements ISAFObject.Count
         Get
