@@ -75,11 +75,7 @@ Public Class NordeaFactExp2013
         Dim FileOpen As Boolean 'Indicates if Fil is open
 
         Step1 = 1
-        If IsReference(Selection) Then
-            me_Selection = Selection
-        Else
-            me_Selection = Selection
-        End If
+        me_Selection = Selection
         me_FileName = FileName
         me_SAFObject = SAFObject
         SetFilter() 'Set the filter to export the right records
