@@ -45,7 +45,7 @@ Public Class NordeaFactExp2013
 
         Dim RegNoOption As Boolean
 
-        Dim SourceDocNo As Integer
+        Dim BatchNo As Integer
         Dim TmpCurr As String
         Dim RecBatchType As BatchType
         Dim CustRegNo As String
@@ -142,10 +142,10 @@ Public Class NordeaFactExp2013
 
         If Not me_Callback.Notify(1, enuSAFNotifies.ehExportingRecord, "", 1) Then GoTo ExitProc
 
-        SourceDocNo = me_SAFObject.SAFConnect.GetUserOption(0, "Export", "SDInvoice.NordeaFactExportBatchNo", 0, False)
+        BatchNo = me_SAFObject.SAFConnect.GetUserOption(0, "Export", "SDInvoice.NordeaFactExportBatchNo", 0, False)
         ' The next batch number is the last stored one plus one. When none is stored the first
         ' batch is 1.
-        SourceDocNo = SourceDocNo + 1
+        BatchNo = BatchNo + 1
 
         ' The currency is taken from the current record before FirstRec. Every later record must
         ' match it, or the export stops with no file.
@@ -167,7 +167,7 @@ Public Class NordeaFactExp2013
             .FirstRec() 'Get the first record
             RecCount = 0
             'Header
-            HeaderStr = "0;" & SourceDocNo & ";" & ClientCode & ";" & CurrencyStr & ";" & TmpCurr & ";" & Vb6Format(Today(), "YYYYMMDD") & ";" & SourceDocNo & vbNewLine
+            HeaderStr = "0;" & BatchNo & ";" & ClientCode & ";" & CurrencyStr & ";" & TmpCurr & ";" & Vb6Format(Today(), "YYYYMMDD") & ";" & BatchNo & vbNewLine
             Do While .EOF = False
                 If TmpCurr <> Trim(.Field("GRCurrency.Code")) Then
                     me_Callback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_MultipleCurrency), SAFMsgBoxStyle.smbExclamation + SAFMsgBoxStyle.smbOkOnly, "", "", 0)
@@ -180,7 +180,7 @@ Public Class NordeaFactExp2013
                 Else
                     RecBatchType = BatchType.eInvoice
                 End If
-                CSVStr = "1;" & SourceDocNo
+                CSVStr = "1;" & BatchNo
                 If RegNoOption Then
                     CustRegNo = .Field("GRCompany.Regno")
                     If CustRegNo = "" Then
@@ -256,7 +256,7 @@ Public Class NordeaFactExp2013
             Fil.WriteLine(Header)
             ' The batch number is stored only after the file is written. A cancelled, failed or
             ' blocked run reuses the same number on the next export.
-            me_SAFObject.SAFConnect.SetUserOption(0, "Export", "SDInvoice.NordeaFactExportBatchNo", SourceDocNo, False)
+            me_SAFObject.SAFConnect.SetUserOption(0, "Export", "SDInvoice.NordeaFactExportBatchNo", BatchNo, False)
             'Informs user export was succesfull
             me_Callback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_ExSuccess), SAFMsgBoxStyle.smbInformation, "", "", 0)
         End If
