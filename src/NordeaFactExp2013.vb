@@ -63,10 +63,10 @@ Public Class NordeaFactExp2013
         Dim RecCount As Integer
         Dim TotalAmount As Decimal
         Dim CurrencyStr As String
-        Dim TrailerCount As Integer
-        Dim TrailerAmount As Decimal
-        Dim TrailerInvoiceCount As Integer
-        Dim BatchTotalAmount As Decimal
+        Dim CreditNoteCount As Integer
+        Dim CreditNoteAmount As Decimal
+        Dim InvoiceCount As Integer
+        Dim InvoiceAmount As Decimal
         Dim NowPercentage As Double
         Dim RowNumber As Integer
 
@@ -204,14 +204,14 @@ Public Class NordeaFactExp2013
                 End If
                 CSVStr = CSVStr & CStr(.Field("Sourcedocno")) & ";" & Vb6Format(.Field("DocDate"), "YYYYMMDD") & ";" & RecBatchType & ";"
                 If RecBatchType = BatchType.eInvoice Then
-                    BatchTotalAmount = BatchTotalAmount + CDec(.Field("TotalAmount"))
-                    TrailerInvoiceCount = TrailerInvoiceCount + 1
+                    InvoiceAmount = InvoiceAmount + CDec(.Field("TotalAmount"))
+                    InvoiceCount = InvoiceCount + 1
                     ' Only invoices carry a due date. Credit notes leave that field empty.
                     CSVStr = CSVStr & Vb6Format(.Field("PromptDate"), "YYYYMMDD") & ";"
                 Else
                     CSVStr = CSVStr & ";"
-                    TrailerAmount = TrailerAmount + CDec(.Field("TotalAmount"))
-                    TrailerCount = TrailerCount + 1
+                    CreditNoteAmount = CreditNoteAmount + CDec(.Field("TotalAmount"))
+                    CreditNoteCount = CreditNoteCount + 1
                 End If
                 ' The amount is formatted with two decimals and the point is swapped for a comma,
                 ' so "1234.50" is written as "1234,50".
@@ -232,9 +232,9 @@ Public Class NordeaFactExp2013
 
             ' The trailer holds record count and grand total, then the credit note count and sum,
             ' then the invoice count and sum.
-            TrailerStr = "9;" & RecCount & ";" & Replace(Vb6Format(CStr(TotalAmount), "#.00"), ".", ",") & ";" & TrailerCount & ";"
-            TrailerStr = TrailerStr & Replace(Vb6Format(CStr(TrailerAmount), "#.00"), ".", ",") & ";" & TrailerInvoiceCount & ";"
-            TrailerStr = TrailerStr & Replace(Vb6Format(CStr(BatchTotalAmount), "#.00"), ".", ",")
+            TrailerStr = "9;" & RecCount & ";" & Replace(Vb6Format(CStr(TotalAmount), "#.00"), ".", ",") & ";" & CreditNoteCount & ";"
+            TrailerStr = TrailerStr & Replace(Vb6Format(CStr(CreditNoteAmount), "#.00"), ".", ",") & ";" & InvoiceCount & ";"
+            TrailerStr = TrailerStr & Replace(Vb6Format(CStr(InvoiceAmount), "#.00"), ".", ",")
             ' The header is built before the loop and only joined here, so it always comes first
             ' even though the detail lines are collected first.
             Header = HeaderStr & Header & TrailerStr
