@@ -70,7 +70,7 @@ Public Class NordeaFactExp2013
         Dim NowPercentage As Double
         Dim RowNumber As Integer
 
-        Dim Header As String = ""
+        Dim FileText As String = ""
         Dim ErrorsOut As String = ""
         Dim FileOpen As Boolean 'Indicates if Fil is open
 
@@ -220,7 +220,7 @@ Public Class NordeaFactExp2013
                 RecCount = RecCount + 1
                 ' The ten empty fields keep each detail line at the full column count.
                 CSVStr = CSVStr & ";;;;;;;;;;" & vbNewLine
-                Header = Header & CSVStr
+                FileText = FileText & CSVStr
                 RowNumber = RowNumber + 1
 
                 If Not me_Callback.Notify(123, enuSAFNotifies.ehExportingRecord, UIStrings.SStr(UIStrings.safStrings.msg_Export) & Vb6Format(NowPercentage * (RowNumber - 1), "###") & " %", Nothing) Then
@@ -237,7 +237,7 @@ Public Class NordeaFactExp2013
             TrailerStr = TrailerStr & Replace(Vb6Format(CStr(InvoiceAmount), "#.00"), ".", ",")
             ' The header is built before the loop and only joined here, so it always comes first
             ' even though the detail lines are collected first.
-            Header = HeaderStr & Header & TrailerStr
+            FileText = HeaderStr & FileText & TrailerStr
         End With
 
         If CompaniesWithMissingNordeaCode.Count > 0 Then
@@ -248,12 +248,12 @@ Public Class NordeaFactExp2013
 
         ' Any customer with a missing code stops the whole file from being written. Those
         ' companies go to the .err log instead.
-        If Header <> "" And ErrorsOut = "" Then
+        If FileText <> "" And ErrorsOut = "" Then
             ' The file is always overwritten here. The user has already agreed to this if it
             ' existed.
             Fil = New System.IO.StreamWriter(me_FileName, False, System.Text.Encoding.Default)
             FileOpen = True
-            Fil.WriteLine(Header)
+            Fil.WriteLine(FileText)
             ' The batch number is stored only after the file is written. A cancelled, failed or
             ' blocked run reuses the same number on the next export.
             me_SAFObject.SAFConnect.SetUserOption(0, "Export", "SDInvoice.NordeaFactExportBatchNo", BatchNo, False)
