@@ -112,7 +112,7 @@ Module UIStrings
         Dim Result As String = ""
         ' Only IDs 1 through 30 are looked up, so str_First (0), str_Last (31) and anything
         ' outside that range return an empty string.
-        If (CInt(sID) > 0 And CInt(sID) < 31) Then
+        If (sID > safStrings.str_First And sID < safStrings.str_Last) Then
             ' The language ID is used directly as the column index; any other language leaves
             ' Result empty and falls back to English below.
             If (SAFServFunctions.SAFLang >= 3 And SAFServFunctions.SAFLang <= 5) Then Result = strArray(sID, SAFServFunctions.SAFLang)
