@@ -39,8 +39,6 @@ Public Class NordeaFactExp2013
 
     Private Function ISAFImportExportNET_ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements SAFPluginNET.ISAFImportExportNET.ExportData
         On Error GoTo ErrorHandler
-        Dim Step1 As Integer
-        Dim ErrorNumber As Integer
         Dim ErrorText As String
 
         Dim RegNoOption As Boolean
@@ -74,7 +72,6 @@ Public Class NordeaFactExp2013
         Dim ErrorsOut As String = ""
         Dim FileOpen As Boolean 'Indicates if Fil is open
 
-        Step1 = 1
         me_Selection = Selection
         me_FileName = FileName
         me_SAFObject = SAFObject
@@ -296,7 +293,6 @@ ExitProc:
 
 ErrorHandler:
         If Err.Number <> 0 Then
-            ErrorNumber = Err.Number
             ErrorText = Err.Description
         End If
         On Error Resume Next
@@ -322,7 +318,6 @@ ErrorHandler:
         If me_SAFObject Is Nothing Then
             Exit Function
         End If
-        Dim ObjType As String = me_SAFObject.SAFType
         ' FileMask is reset each time options are set, so earlier changes to it do not carry over.
         ParamsValue(me_Properties, "FileMask") = UIStrings.SStr(UIStrings.safStrings.msg_FileMaskSEPA, "", "")
         ISAFImportExportNET_SetOptions = True
