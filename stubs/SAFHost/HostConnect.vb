@@ -34,7 +34,7 @@ Public Class HostConnect
         Dim Sql As String = SAFType
         If Not SAFType.TrimStart().StartsWith("select", StringComparison.OrdinalIgnoreCase) Then
             If Not SAFType.Equals("SDInvoice", StringComparison.OrdinalIgnoreCase) Then Return Nothing
-            Sql = "SELECT sdinvoice.*, grcompany.Code AS ""GRCompany.Code"", grcompany.RegNo AS ""GRCompany.Regno"", grcurrency.Code AS ""GRCurrency.Code"""
+            Sql = "SELECT sdinvoice.*, grcompany.Code AS ""GRCompany.Code"", grcurrency.Code AS ""GRCurrency.Code"""
             For Each Field In Fields.Split(","c).Select(Function(F) F.Trim()).Where(Function(F) F <> "")
                 Sql &= ", " & Field & " AS """ & Field & """"
             Next
